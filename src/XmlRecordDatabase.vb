@@ -384,7 +384,6 @@ ErrorHandler:
         Dim oDataRow() As Object
         Dim iRetVal As Integer
 
-        ' The display works on the stored row itself, not a copy.
         iRetVal = RetrieveRowByIndex(lIndex, oDataRow)
         If iRetVal <> 0 Then
             Exit Function
@@ -439,6 +438,8 @@ ErrorHandler:
         Dim oDisplayRecord As New frmDisplayRecord
         Dim bUpdate As Boolean
 
+        ' The dialog edits a copy, so an edit that UpdateRow refuses leaves the stored row as it was.
+        oDataRow = oDataRow.Clone()
         oDisplayRecord.Display(m_oFields, oDataRow, m_sImagesPath, bAllowUpdate, bUpdate)
         oDisplayRecord = Nothing
         ' When the form's Display call sets bUpdate to True, the row goes back through UpdateRow,
@@ -1224,12 +1225,21 @@ ErrorHandler:
 
     Public Function DeleteRowByIndex(ByRef lIndex As Long) As Integer
         DeleteRowByIndex = 1
-        On Error GoTo ErrorHandler
 
         If Not m_bInited Then
             m_sLastError = "DB is not initialized."
             Exit Function
         End If
+
+        DeleteRowByIndex = DeleteRowByIndexLl(lIndex)
+    End Function
+
+    ''' <summary>
+    ''' Also used by TrimDBToMaxRecords while Init loads the rows, before the store is initialized.
+    ''' </summary>
+    Private Function DeleteRowByIndexLl(ByVal lIndex As Long) As Integer
+        DeleteRowByIndexLl = 1
+        On Error GoTo ErrorHandler
 
         ' Before the first insert, m_oData is Nothing, so the bound check raises and the error
         ' handler returns 1.
@@ -1248,7 +1258,7 @@ ErrorHandler:
         ' Removing the last remaining row leaves a zero-length array.
         ReDim Preserve m_oData(m_lNumRows - 1)
 
-        DeleteRowByIndex = 0
+        DeleteRowByIndexLl = 0
         Exit Function
 ErrorHandler:
         m_sLastError = "Error (" & Me.GetType.ToString & ".DeleteRowByIndex): " & Err.Number & " - " & Err.Description
@@ -1384,9 +1394,9 @@ ErrorHandler:
                                 m_sLastError = "Invalid search value for datetime field (" & m_oFields(lField).sName & " = " & oSearchDataRow(lField) & ")."
                                 Exit Function
                             End If
-                            ' The criterion is normalised by GetDateExtra and must then equal the
-                            ' stored string exactly.
-                            If (Object.Equals(GetDateExtra(oSearchDataRow(lField)), oDataRow(lField)) = False) Then
+                            ' The criterion and the stored value are both normalised by
+                            ' GetDateExtra and must then be equal; an empty stored value never matches.
+                            If (Object.Equals(GetDateExtra(oSearchDataRow(lField)), GetDateExtra(oDataRow(lField) & "")) = False) Then
                                 bIsMatch = False
                                 Exit For
                             End If
@@ -1797,7 +1807,7 @@ ErrorHandler:
 
         ' Removes index 0, the oldest row, one at a time until at most m_lMaxRecords rows remain.
         Do While (m_lNumRows > m_lMaxRecords)
-            iRetVal = DeleteRowByIndex(0)
+            iRetVal = DeleteRowByIndexLl(0)
             If (iRetVal <> 0) Then
                 Exit Function
             End If

@@ -775,8 +775,8 @@ L0:
             oField = m_oFields(iField)
 
             ' Text fields are read back as shown, after GetDisplayText; image and fingerprint
-            ' fields are never written back.
-            If oField.bDisplayView Then
+            ' fields, and fields that DisplayInit hid because they were empty, are never written back.
+            If oField.bDisplayView And Not (oField.bHideDisplayViewIfEmpty AndAlso (m_oDataRow(iField) Is Nothing OrElse m_oDataRow(iField).ToString = "")) Then
                 Select Case oField.eType
                     Case XmlRecordDatabase.FieldTypeEnum.FieldTypeEnum_alphanumeric, XmlRecordDatabase.FieldTypeEnum.FieldTypeEnum_numeric, _
                             XmlRecordDatabase.FieldTypeEnum.FieldTypeEnum_datetime, XmlRecordDatabase.FieldTypeEnum.FieldTypeEnum_text

@@ -38,8 +38,8 @@ Public Class frmDisplayRecord
     ''' </summary>
     Public Sub Display(ByRef oFields As XmlRecordDatabase.SchemaField(), ByRef oDataRow As Object(), ByVal sImagesPath As String, ByVal bAllowUpdate As Boolean, ByRef bUpdate As Boolean)
         m_oFields = oFields
-        ' Arrays are reference types, so OK writes straight into the caller's row array, not into
-        ' a copy.
+        ' Arrays are reference types, so OK writes straight into the caller's row array;
+        ' XmlRecordDatabase hands in a copy of the stored row.
         m_oDataRow = oDataRow
         m_sImagesPath = sImagesPath
         m_bAllowUpdate = bAllowUpdate

@@ -25,11 +25,10 @@ Friend Module TestStore
     End Function
 
     ''' <summary>
-    ''' Writes the schema (and the data file, when given) into sFolder and names them; no Init.
+    ''' Writes the schema into sFolder and names it and the data file; no Init.
     ''' </summary>
-    Friend Function NewStore(sFolder As String, sSchema As String, Optional sData As String = Nothing) As XmlRecordDatabase
+    Friend Function NewStore(sFolder As String, sSchema As String) As XmlRecordDatabase
         File.WriteAllText(Path.Combine(sFolder, "schema.xml"), sSchema)
-        If sData IsNot Nothing Then File.WriteAllText(Path.Combine(sFolder, "data.xml"), sData)
         NewStore = New XmlRecordDatabase With {.Path = sFolder, .SchemaFileName = "schema.xml", .DBFileName = "data.xml"}
     End Function
 

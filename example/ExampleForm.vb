@@ -9,7 +9,7 @@ Public Class ExampleForm
     Private WithEvents m_oList As New ListView With {.Dock = DockStyle.Fill, .View = View.Details, .FullRowSelect = True}
 
     Public Shared Sub Main(ByVal sArgs() As String)
-        Application.Run(New ExampleForm(If(sArgs.Length > 0, sArgs(0), ".")))
+        Application.Run(New ExampleForm(IO.Path.GetFullPath(If(sArgs.Length > 0, sArgs(0), "."))))
     End Sub
 
     Public Sub New(ByVal sFolder As String)

@@ -761,6 +761,10 @@ ErrorHandler:
 
         ' The lock file sits next to the data file and takes its name plus ".lock".
         m_sLockFileName = m_sDBFileName & ".lock"
+        ' A lock still held from an Init that failed is released first, so a retry can take it.
+        If (m_bLocked) Then
+            m_oLockStream.Close()
+        End If
         m_bLocked = False
         ' The lock is taken before checking for the data file, so even a new, empty store holds it
         ' until Uninit.

@@ -633,13 +633,13 @@ L0:
             End If
         Next iTab
 
-        oControl.Tag = oField.sName
-
         If Not bFound Then
             m_sLastError = "Layout Input Control could not be found: " & oField.sName
 
             Return 1
         End If
+
+        oControl.Tag = oField.sName
 
         Return 0
 

@@ -49,6 +49,17 @@ Public Class StoreTests
         Assert.Equal(1, oDB.Init())
         Assert.Equal("DB Init cannot be called a secone time.", oDB.LastError())
         Assert.True(oDB.IsInited())
+
+        Dim sFolder = NewFolder()
+        File.WriteAllText(Path.Combine(sFolder, "data.xml"), "<rows><row><dataelement field=""Name"">A</dataelement></row></rows>")
+        oDB = NewStore(sFolder, People)
+        Assert.Equal(1, oDB.Init())
+        Assert.Equal("Invalid value (too short: 2) for field (Name = A).", oDB.LastError())
+        File.WriteAllText(Path.Combine(sFolder, "data.xml"), "<rows><row><dataelement field=""Name"">Ann</dataelement></row></rows>")
+        Dim oWatch = Stopwatch.StartNew()
+        Assert.Equal(0, oDB.Init())
+        Assert.InRange(oWatch.Elapsed.TotalSeconds, 0, 5)
+        Assert.Equal("Ann", Names(oDB))
     End Sub
 
     <Theory>

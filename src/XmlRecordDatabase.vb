@@ -209,7 +209,7 @@ ErrorHandler:
         FillListView = 1
         On Error GoTo ErrorHandler
 
-        Dim sSource As String = ""
+        Dim sLVColor As String = ""
 
         If Not m_bInited Then
             m_sLastError = "DB is not initialized."
@@ -245,7 +245,7 @@ ErrorHandler:
             oLVI = Nothing
             ' Reset per row so a colour from the previous row does not carry over when this row
             ' has no LVColor value.
-            sSource = ""
+            sLVColor = ""
 
             For lSubItem = 0 To m_lNumFields - 1
                 If m_oFields(lSubItem).bListView Then
@@ -273,7 +273,7 @@ ErrorHandler:
                 ' A field named LVColor sets the row colour whether or not it is shown as a
                 ' column.
                 If (m_oFields(lSubItem).sName = "LVColor") And (Not (oDataRow(lSubItem) Is Nothing)) Then
-                    sSource = RTrim(oDataRow(lSubItem).ToString)
+                    sLVColor = RTrim(oDataRow(lSubItem).ToString)
                 End If
             Next
 
@@ -281,7 +281,7 @@ ErrorHandler:
                 ' Matched ignoring case. RED, GREEN or YELLOW picks the back colour and, when
                 ' there is an image list, the icon. Any other value uses the list's own back
                 ' colour.
-                Select Case UCase(sSource)
+                Select Case UCase(sLVColor)
                     Case "RED"
                         oLVI.BackColor = Color.Pink
                         If Not m_oLV.SmallImageList Is Nothing Then
@@ -341,14 +341,14 @@ ErrorHandler:
 
         sStep = "data"
         Dim lMatchIndex As Long
-        Dim lRow As Integer
+        Dim iRetVal As Integer
         Dim lSubItem As Long
         Dim oLVI As System.Windows.Forms.ListViewItem
         For lMatchIndex = 0 To lNumMatches - 1
             ' Any position no longer in range stops the fill and returns 1, leaving the list
             ' partly filled.
-            lRow = RetrieveRowByIndex(lMatchingIndexes(lMatchIndex), oDataRow)
-            If lRow <> 0 Then
+            iRetVal = RetrieveRowByIndex(lMatchingIndexes(lMatchIndex), oDataRow)
+            If iRetVal <> 0 Then
                 Exit Function
             End If
 
@@ -466,7 +466,7 @@ ErrorHandler:
         Dim sAttributeName As String
         Dim oSchemaDoc As System.Xml.XmlDocument
         Dim oSchemaNode As System.Xml.XmlNode
-        Dim oSchemaNodeChild As System.Xml.XmlNodeList
+        Dim oCodeNodes As System.Xml.XmlNodeList
         Dim oSchemaNodes As System.Xml.XmlNodeList
 
         If (String.IsNullOrEmpty(m_sDBSchemaFileName)) Then
@@ -657,16 +657,16 @@ ErrorHandler:
             ' AllowInvalidCodes is set.
             If oSF.bCoded Then
                 oSF.lNumCodes = 0
-                oSchemaNodeChild = Nothing
+                oCodeNodes = Nothing
                 'This error trap is being used tos watch the xpath finding nothing.
                 On Error Resume Next
-                oSchemaNodeChild = oSchemaNode.SelectNodes("codes/code")
+                oCodeNodes = oSchemaNode.SelectNodes("codes/code")
                 On Error GoTo ErrorHandler
-                If (oSchemaNodeChild Is Nothing) = False Then
-                    For Each oSchemaNodeChildChild As System.Xml.XmlNode In oSchemaNodeChild
+                If (oCodeNodes Is Nothing) = False Then
+                    For Each oCodeNode As System.Xml.XmlNode In oCodeNodes
                         oSF.lNumCodes = oSF.lNumCodes + 1
                         ReDim Preserve oSF.sCodes(oSF.lNumCodes - 1)
-                        oSF.sCodes(oSF.lNumCodes - 1) = oSchemaNodeChildChild.InnerText
+                        oSF.sCodes(oSF.lNumCodes - 1) = oCodeNode.InnerText
                         oSF.bCoded = True
                     Next
                 End If
@@ -741,15 +741,15 @@ ErrorHandler:
 
         Dim iRetVal As Integer
         Dim oDataRow() As Object
-        Dim oFieldGroup As SchemaField
+        Dim oField As SchemaField
         Dim lFieldIndex As Long
         Dim yImage() As Byte
         Dim sAttributeName As String
-        Dim sDTTarget As String
+        Dim sBase64 As String
         Dim sTextValue As String
         Dim oXMLDoc As System.Xml.XmlDocument
         Dim oXMLNode As System.Xml.XmlNode
-        Dim oXMLNodeChild As System.Xml.XmlNodeList
+        Dim oDataElementNodes As System.Xml.XmlNodeList
         Dim oXMLNodes As System.Xml.XmlNodeList
 
         m_lNumRows = 0
@@ -787,34 +787,34 @@ ErrorHandler:
         oXMLDoc.PreserveWhitespace = False
         oXMLNodes = oXMLDoc.SelectNodes("/rows/row")
         For Each oXMLNode In oXMLNodes
-            oXMLNodeChild = oXMLNode.SelectNodes("dataelement")
+            oDataElementNodes = oXMLNode.SelectNodes("dataelement")
             ' A new array is needed for every row: InsertRow stores this array reference as the
             ' row, so reusing one array would leave every row holding the last row's values.
             ReDim oDataRow(m_lNumFields - 1)
-            For Each oXMLNodeChildChild As System.Xml.XmlNode In oXMLNodeChild
+            For Each oDataElementNode As System.Xml.XmlNode In oDataElementNodes
                 ' A dataelement without a field attribute raises here and fails the load. One
                 ' whose field name is not in the schema is skipped, and fields absent from a row
                 ' stay Nothing.
-                sAttributeName = oXMLNodeChildChild.Attributes.GetNamedItem("field").Value
+                sAttributeName = oDataElementNode.Attributes.GetNamedItem("field").Value
                 iRetVal = GetFieldIndex(sAttributeName, lFieldIndex)
                 If (iRetVal = 0) Then
-                    oFieldGroup = m_oFields(lFieldIndex)
-                    Select Case oFieldGroup.eType
+                    oField = m_oFields(lFieldIndex)
+                    Select Case oField.eType
                         Case FieldTypeEnum.FieldTypeEnum_alphanumeric, FieldTypeEnum.FieldTypeEnum_numeric, FieldTypeEnum.FieldTypeEnum_datetime, FieldTypeEnum.FieldTypeEnum_text
                             ' Text-like values are kept as strings, trimmed of spaces, tabs, CR
                             ' and LF at both ends.
-                            sTextValue = TrimEx(oXMLNodeChildChild.InnerText)
+                            sTextValue = TrimEx(oDataElementNode.InnerText)
                             oDataRow(lFieldIndex) = sTextValue
                         Case FieldTypeEnum.FieldTypeEnum_image, FieldTypeEnum.FieldTypeEnum_fingerprint
-                            sDTTarget = TrimEx(oXMLNodeChildChild.InnerText)
+                            sBase64 = TrimEx(oDataElementNode.InnerText)
                             ' An empty element leaves the image slot Nothing. Otherwise the text
                             ' must be valid Base64, or the load fails.
-                            If (String.IsNullOrEmpty(sDTTarget) = False) Then
-                                yImage = Convert.FromBase64String(sDTTarget)
+                            If (String.IsNullOrEmpty(sBase64) = False) Then
+                                yImage = Convert.FromBase64String(sBase64)
                                 oDataRow(lFieldIndex) = yImage
                             End If
                         Case Else
-                            m_sLastError = "Unhandled field type (" & Me.GetType.ToString & ".ReadXMLDB): " & GetFieldTypeString(oFieldGroup.eType)
+                            m_sLastError = "Unhandled field type (" & Me.GetType.ToString & ".ReadXMLDB): " & GetFieldTypeString(oField.eType)
                             Exit Function
                     End Select
                 End If
@@ -971,7 +971,7 @@ ErrorHandler:
 
         Dim oAttribute As Xml.XmlAttribute
         Dim oDoc As Xml.XmlDocument
-        Dim oFieldGroup As SchemaField
+        Dim oField As SchemaField
         Dim lField As Long
         Dim lCode As Long
         Dim oXMLNodeField As Xml.XmlNode
@@ -991,101 +991,101 @@ ErrorHandler:
         oDoc.AppendChild(oXMLNodeFields)
 
         For lField = 0 To m_lNumFields - 1
-            oFieldGroup = m_oFields(lField)
+            oField = m_oFields(lField)
 
             oXMLNodeField = oDoc.CreateElement("field")
 
             oAttribute = oDoc.CreateAttribute("name")
-            oAttribute.Value = oFieldGroup.sName
+            oAttribute.Value = oField.sName
             oXMLNodeField.Attributes.Append(oAttribute)
 
             oAttribute = oDoc.CreateAttribute("type")
-            oAttribute.Value = oFieldGroup.sType
+            oAttribute.Value = oField.sType
             oXMLNodeField.Attributes.Append(oAttribute)
 
             ' Zero lengths are omitted, and ReadXMLDBSchema reads a missing length back as 0.
-            If (oFieldGroup.lMinLength > 0) Then
+            If (oField.lMinLength > 0) Then
                 oAttribute = oDoc.CreateAttribute("minlength")
-                oAttribute.Value = oFieldGroup.lMinLength.ToString
+                oAttribute.Value = oField.lMinLength.ToString
                 oXMLNodeField.Attributes.Append(oAttribute)
             End If
 
-            If (oFieldGroup.lMaxLength > 0) Then
+            If (oField.lMaxLength > 0) Then
                 oAttribute = oDoc.CreateAttribute("maxlength")
-                oAttribute.Value = oFieldGroup.lMaxLength.ToString
+                oAttribute.Value = oField.lMaxLength.ToString
                 oXMLNodeField.Attributes.Append(oAttribute)
             End If
 
             oAttribute = oDoc.CreateAttribute("listview")
             ' Boolean.ToString gives "True" or "False". ReadXMLDBSchema compares against "true"
             ' ignoring case, so these values round-trip.
-            oAttribute.Value = oFieldGroup.bListView.ToString
+            oAttribute.Value = oField.bListView.ToString
             oXMLNodeField.Attributes.Append(oAttribute)
 
-            If (oFieldGroup.bListView = True) Then
+            If (oField.bListView = True) Then
                 oAttribute = oDoc.CreateAttribute("listviewwidth")
-                oAttribute.Value = oFieldGroup.iListViewWidth.ToString
+                oAttribute.Value = oField.iListViewWidth.ToString
                 oXMLNodeField.Attributes.Append(oAttribute)
             End If
 
-            If (String.Equals(oFieldGroup.sName, oFieldGroup.sPrompt) = False) Then
+            If (String.Equals(oField.sName, oField.sPrompt) = False) Then
                 oAttribute = oDoc.CreateAttribute("prompt")
-                oAttribute.Value = oFieldGroup.sPrompt
+                oAttribute.Value = oField.sPrompt
                 oXMLNodeField.Attributes.Append(oAttribute)
             End If
 
-            If oFieldGroup.bCoded Then
+            If oField.bCoded Then
                 'Set our coded attribute.
                 oAttribute = oDoc.CreateAttribute("coded")
-                oAttribute.Value = oFieldGroup.bCoded.ToString
+                oAttribute.Value = oField.bCoded.ToString
                 oXMLNodeField.Attributes.Append(oAttribute)
             End If
 
             oAttribute = oDoc.CreateAttribute("required")
-            oAttribute.Value = oFieldGroup.bRequired.ToString
+            oAttribute.Value = oField.bRequired.ToString
             oXMLNodeField.Attributes.Append(oAttribute)
 
             oAttribute = oDoc.CreateAttribute("firsttab")
-            oAttribute.Value = oFieldGroup.bFirstTab.ToString
+            oAttribute.Value = oField.bFirstTab.ToString
             oXMLNodeField.Attributes.Append(oAttribute)
 
-            If (oFieldGroup.bKey = True) Then
+            If (oField.bKey = True) Then
                 oAttribute = oDoc.CreateAttribute("key")
-                oAttribute.Value = oFieldGroup.bKey.ToString
+                oAttribute.Value = oField.bKey.ToString
                 oXMLNodeField.Attributes.Append(oAttribute)
             End If
 
             oAttribute = oDoc.CreateAttribute("required")
-            oAttribute.Value = oFieldGroup.bRequired.ToString
+            oAttribute.Value = oField.bRequired.ToString
             oXMLNodeField.Attributes.Append(oAttribute)
 
-            If (oFieldGroup.bDisplayView = False) Then
+            If (oField.bDisplayView = False) Then
                 oAttribute = oDoc.CreateAttribute("displayview")
-                oAttribute.Value = oFieldGroup.bDisplayView.ToString
+                oAttribute.Value = oField.bDisplayView.ToString
                 oXMLNodeField.Attributes.Append(oAttribute)
             End If
 
-            If (oFieldGroup.bDisplayLargeInput = True) Then
+            If (oField.bDisplayLargeInput = True) Then
                 oAttribute = oDoc.CreateAttribute("displaylargeinput")
-                oAttribute.Value = oFieldGroup.bDisplayLargeInput.ToString
+                oAttribute.Value = oField.bDisplayLargeInput.ToString
                 oXMLNodeField.Attributes.Append(oAttribute)
             End If
 
-            If (oFieldGroup.bHideDisplayViewIfEmpty = True) Then
+            If (oField.bHideDisplayViewIfEmpty = True) Then
                 oAttribute = oDoc.CreateAttribute("hidedisplayviewifempty")
-                oAttribute.Value = oFieldGroup.bHideDisplayViewIfEmpty.ToString
+                oAttribute.Value = oField.bHideDisplayViewIfEmpty.ToString
                 oXMLNodeField.Attributes.Append(oAttribute)
             End If
 
-            If (oFieldGroup.bCoded = True) Then
+            If (oField.bCoded = True) Then
                 'Create our node for our codes.
                 oXMLNodeCodes = oDoc.CreateElement("codes")
 
-                If (oFieldGroup.lNumCodes > 0) Then
+                If (oField.lNumCodes > 0) Then
                     'Creates our code items.
-                    For lCode = LBound(oFieldGroup.sCodes) To UBound(oFieldGroup.sCodes)
+                    For lCode = LBound(oField.sCodes) To UBound(oField.sCodes)
                         oXMLNodeCode = oDoc.CreateElement("code")
-                        oXMLNodeCode.InnerText = oFieldGroup.sCodes(lCode)
+                        oXMLNodeCode.InnerText = oField.sCodes(lCode)
                         oXMLNodeCodes.AppendChild(oXMLNodeCode)
                     Next
                 End If
@@ -1622,7 +1622,7 @@ ErrorHandler:
         AddCodeToSchema = 1
 
         On Error GoTo errHandler
-        Dim oFg As SchemaField
+        Dim oField As SchemaField
         Dim bFound As Boolean
         Dim i As Integer
         Dim bCodeFound As Boolean
@@ -1630,18 +1630,18 @@ ErrorHandler:
         bFound = False
         bCodeFound = False
         For i = LBound(m_oFields) To UBound(m_oFields)
-            oFg = m_oFields(i)
-            If oFg.sName = sFieldName Then
+            oField = m_oFields(i)
+            If oField.sName = sFieldName Then
                 'Make sure it's a code field
-                If oFg.bCoded = False Then
+                If oField.bCoded = False Then
                     m_sLastError = "Field is not coded field: " & sFieldName
                     Exit Function
                 End If
                 'Make sure the code isn't already in the list before
                 'trying to add it.
-                If oFg.lNumCodes > 0 Then
-                    For k As Integer = LBound(oFg.sCodes) To UBound(oFg.sCodes)
-                        If oFg.sCodes(k) = sCode Then
+                If oField.lNumCodes > 0 Then
+                    For k As Integer = LBound(oField.sCodes) To UBound(oField.sCodes)
+                        If oField.sCodes(k) = sCode Then
                             bCodeFound = True
                             Exit For
                         End If
@@ -1649,12 +1649,12 @@ ErrorHandler:
                 End If
                 'Add if new.
                 If bCodeFound = False Then
-                    oFg.lNumCodes = oFg.lNumCodes + 1
-                    ReDim Preserve oFg.sCodes(oFg.lNumCodes - 1)
-                    oFg.sCodes(oFg.lNumCodes - 1) = sCode
-                    ' SchemaField is a structure, so oFg is a copy. Writing it back is what makes
+                    oField.lNumCodes = oField.lNumCodes + 1
+                    ReDim Preserve oField.sCodes(oField.lNumCodes - 1)
+                    oField.sCodes(oField.lNumCodes - 1) = sCode
+                    ' SchemaField is a structure, so oField is a copy. Writing it back is what makes
                     ' the new code appear in m_oFields.
-                    m_oFields(i) = oFg
+                    m_oFields(i) = oField
                 End If
                 bFound = True
                 Exit For

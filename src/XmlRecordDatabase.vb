@@ -743,10 +743,8 @@ ErrorHandler:
         Dim oDataRow() As Object
         Dim oField As SchemaField
         Dim lFieldIndex As Long
-        Dim yImage() As Byte
         Dim sAttributeName As String
         Dim sBase64 As String
-        Dim sTextValue As String
         Dim oXMLDoc As System.Xml.XmlDocument
         Dim oXMLNode As System.Xml.XmlNode
         Dim oDataElementNodes As System.Xml.XmlNodeList
@@ -803,15 +801,13 @@ ErrorHandler:
                         Case FieldTypeEnum.FieldTypeEnum_alphanumeric, FieldTypeEnum.FieldTypeEnum_numeric, FieldTypeEnum.FieldTypeEnum_datetime, FieldTypeEnum.FieldTypeEnum_text
                             ' Text-like values are kept as strings, trimmed of spaces, tabs, CR
                             ' and LF at both ends.
-                            sTextValue = TrimEx(oDataElementNode.InnerText)
-                            oDataRow(lFieldIndex) = sTextValue
+                            oDataRow(lFieldIndex) = TrimEx(oDataElementNode.InnerText)
                         Case FieldTypeEnum.FieldTypeEnum_image, FieldTypeEnum.FieldTypeEnum_fingerprint
                             sBase64 = TrimEx(oDataElementNode.InnerText)
                             ' An empty element leaves the image slot Nothing. Otherwise the text
                             ' must be valid Base64, or the load fails.
                             If (String.IsNullOrEmpty(sBase64) = False) Then
-                                yImage = Convert.FromBase64String(sBase64)
-                                oDataRow(lFieldIndex) = yImage
+                                oDataRow(lFieldIndex) = Convert.FromBase64String(sBase64)
                             End If
                         Case Else
                             m_sLastError = "Unhandled field type (" & Me.GetType.ToString & ".ReadXMLDB): " & GetFieldTypeString(oField.eType)
@@ -1773,7 +1769,7 @@ ErrorHandler:
                 sCheckDate = Mid(sValue, 5, 2) & "/" & Mid(sValue, 7, 2) & "/" & Mid(sValue, 1, 4)
                 If IsDate(sCheckDate) Then
                     'It's yyyymmdd
-                    GetDateExtra = Mid(sValue, 5, 2) & "/" & Mid(sValue, 7, 2) & "/" & Mid(sValue, 1, 4)
+                    GetDateExtra = sCheckDate
                 End If
             End If
         End If
@@ -1831,7 +1827,7 @@ ErrorHandler:
         Dim sTrimChars As String
 
         'a routine that will trim unwanted characters from the data
-        sTrimChars = Chr(32) + Chr(13) + Chr(10) + Chr(9)
+        sTrimChars = " " & vbCr & vbLf & vbTab
         sValue = Trim(sValue)
         ' InStr with an empty search string returns 1, so the Len check is what ends the loop once
         ' the value is empty.

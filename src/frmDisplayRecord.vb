@@ -71,7 +71,7 @@ Public Class frmDisplayRecord
     Private Sub TimerInit_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerInit.Tick
         ' ** Check and then display assign the record.
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim iRet As Integer
 
@@ -87,7 +87,7 @@ Public Class frmDisplayRecord
 
         Exit Sub
 
-L0:
+ErrorHandler:
         m_sLastError = "Error (frmDisplayRecord.TimerTick): " & CStr(Err.Number) & " - " & Err.Description
         MsgBox(m_sLastError, MsgBoxStyle.OkOnly, Me.Text)
 
@@ -100,7 +100,7 @@ L0:
         ' **    0 = success
         ' **    1 = error, m_sLastError will have error message
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim iRet As Integer
 
@@ -201,7 +201,7 @@ L0:
         sStep = "add one"
         ' iTabLayout numbers the data pages: this one is 1 and shows as "Data", overflow pages
         ' show as "Data 2", "Data 3", and so on.
-        iTabLayout = iTabLayout + 1S
+        iTabLayout = iTabLayout + 1
         oTabPage = New TabPage
         oTabPage.Text = "Data"
         Me.tabLayout.Controls.Add(oTabPage)
@@ -240,7 +240,7 @@ L0:
                         ' fits, it starts 8 pixels higher to tighten the gap.
                         If oField.bDisplayLargeInput Then
                             If lTotalTopOffset + lHeight * 2 > oTabPage.Height - 5 Then
-                                iTabLayout = iTabLayout + 1S
+                                iTabLayout = iTabLayout + 1
                                 oTabPage = New TabPage
                                 oTabPage.Text = "Data " & iTabLayout.ToString
                                 Me.tabLayout.Controls.Add(oTabPage)
@@ -249,7 +249,7 @@ L0:
                                 lTotalTopOffset = lTotalTopOffset - 8
                             End If
                         ElseIf lTotalTopOffset + lHeight > oTabPage.Height - 5 Then
-                            iTabLayout = iTabLayout + 1S
+                            iTabLayout = iTabLayout + 1
                             oTabPage = New TabPage
                             oTabPage.Text = "Data " & iTabLayout.ToString
                             Me.tabLayout.Controls.Add(oTabPage)
@@ -354,7 +354,7 @@ L0:
                     ' full-page multiline box.
                     Case XmlRecordDatabase.FieldTypeEnum.FieldTypeEnum_text
 
-                        iTabLayout = iTabLayout + 1S
+                        iTabLayout = iTabLayout + 1
 
                         oTabPage = New TabPage
                         oTabPage.Text = oField.sPrompt
@@ -424,7 +424,7 @@ L0:
                     Select Case oField.eType
                         Case XmlRecordDatabase.FieldTypeEnum.FieldTypeEnum_image, XmlRecordDatabase.FieldTypeEnum.FieldTypeEnum_fingerprint
 
-                            iTabLayout = iTabLayout + 1S
+                            iTabLayout = iTabLayout + 1
                             oTabPage = New TabPage
                             oTabPage.Text = oField.sPrompt
                             Me.tabLayout.Controls.Add(oTabPage)
@@ -480,7 +480,7 @@ L0:
 
         Return 0
 
-L0:
+ErrorHandler:
         ' Includes sStep so the message shows which layout phase failed.
         m_sLastError = "Error (frmDisplayRecord.DisplayInit) - " & sStep & ": " & CStr(Err.Number) & " - " & Err.Description
 
@@ -498,7 +498,7 @@ L0:
         ' **    0 = success
         ' **    1 = error, m_sLastError will have error message
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim oLabel As Label
 
@@ -513,7 +513,7 @@ L0:
 
         Return 0
 
-L0:
+ErrorHandler:
         m_sLastError = "Error (frmDisplayRecord.DisplayLayoutPrompt): " & CStr(Err.Number) & " - " & Err.Description
 
         Return 1
@@ -531,7 +531,7 @@ L0:
         ' **    0 = success
         ' **    1 = error, m_sLastError will have error message
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim iCode As Integer
         Dim oTextBox As TextBox
@@ -594,7 +594,7 @@ L0:
 
         Return 0
 
-L0:
+ErrorHandler:
         m_sLastError = "Error (frmDisplayRecord.DisplayLayoutInput): " & CStr(Err.Number) & " - " & Err.Description
 
         Return 1
@@ -609,7 +609,7 @@ L0:
         ' **    0 = success
         ' **    1 = error, m_sLastError will have error message
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim bFound As Boolean = False
 
@@ -622,7 +622,7 @@ L0:
         For iTab = 0 To Me.tabLayout.Controls.Count - 1
             oTabPage = CType(Me.tabLayout.Controls(iTab), TabPage)
             For iControl = 0 To oTabPage.Controls.Count - 1
-                oControl = CType(oTabPage.Controls.Item(iControl), Control)
+                oControl = oTabPage.Controls.Item(iControl)
                 If oControl.Tag = oField.sName Then
                     bFound = True
                     Exit For
@@ -643,7 +643,7 @@ L0:
 
         Return 0
 
-L0:
+ErrorHandler:
         m_sLastError = "Error (frmDisplayRecord.GetLayoutInput): " & CStr(Err.Number) & " - " & Err.Description
 
         Return 1
@@ -678,7 +678,7 @@ L0:
         ' **    0 = success
         ' **    1 = error, m_sLastError will have error message
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim lHeightPB As Long
         Dim lWidthPB As Long
@@ -726,7 +726,7 @@ L0:
 
         Return 0
 
-L0:
+ErrorHandler:
         m_sLastError = "Error (frmDisplayRecord.SetImageToPB): " & CStr(Err.Number) & " - " & Err.Description
 
         Return 1
@@ -740,7 +740,7 @@ L0:
         ' **    0 = success
         ' **    1 = error, m_sLastError will have error message
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim writer As FileStream
 
@@ -752,7 +752,7 @@ L0:
 
         Return 0
 
-L0:
+ErrorHandler:
         m_sLastError = "Error (frmDisplayRecord.WriteFile) - " & sFileName & ": " & CStr(Err.Number) & " - " & Err.Description
 
         Return 1
@@ -762,7 +762,7 @@ L0:
     Private Sub mnuOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuOK.Click
         ' ** Copy the edited values from the input controls back into the record.
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim iRet As Integer
 
@@ -807,7 +807,7 @@ L0:
 
         Exit Sub
 
-L0:
+ErrorHandler:
         m_sLastError = "Error (frmDisplayRecord.mnuOK_Click): " & CStr(Err.Number) & " - " & Err.Description
         MsgBox(m_sLastError, MsgBoxStyle.OkOnly, Me.Text)
 
